@@ -263,7 +263,7 @@ Public Class ProgressForm_Dim
                             End Try
                         Finally
                             If Not swDim Is Nothing Then
-                                Marshal.ReleaseComObject(swDim)
+                                If Marshal.IsComObject(swDim) Then Marshal.ReleaseComObject(swDim)
                                 ' This is cleared so that, if the next Parameter call throws, this
                                 ' Finally does not release the same wrapper again.
                                 swDim = Nothing
@@ -334,7 +334,7 @@ Public Class ProgressForm_Dim
                                 End Try
                             Finally
                                 If Not swDim Is Nothing Then
-                                    Marshal.ReleaseComObject(swDim)
+                                    If Marshal.IsComObject(swDim) Then Marshal.ReleaseComObject(swDim)
                                     swDim = Nothing
                                 End If
                             End Try
@@ -352,7 +352,7 @@ Public Class ProgressForm_Dim
                     _ErrorStrList.Add("フィーチャー" & Feat & "が取得できません。" & vbCrLf & ex.Message)
                 Finally
                     If Not swFeat Is Nothing Then
-                        Marshal.ReleaseComObject(swFeat)
+                        If Marshal.IsComObject(swFeat) Then Marshal.ReleaseComObject(swFeat)
                         ' Cleared for the same reason, so a later failure does not release the
                         ' feature wrapper twice.
                         swFeat = Nothing
@@ -370,7 +370,7 @@ Public Class ProgressForm_Dim
             ' is released.
             swPartDoc = Nothing
             If Not swModel Is Nothing Then
-                Marshal.ReleaseComObject(swModel)
+                If Marshal.IsComObject(swModel) Then Marshal.ReleaseComObject(swModel)
                 swModel = Nothing
             End If
             ' This is set in Finally so RunWorkerCompleted always gets a tuple. Exceptions are

@@ -188,7 +188,7 @@ Public Class ProgressForm_Feat
                     localErrorStrList.Add("フィーチャー" & _featName & "が取得できません。" + vbCrLf + ex.Message)
                 Finally
                     If swFeat IsNot Nothing Then
-                        System.Runtime.InteropServices.Marshal.ReleaseComObject(swFeat)
+                        If System.Runtime.InteropServices.Marshal.IsComObject(swFeat) Then System.Runtime.InteropServices.Marshal.ReleaseComObject(swFeat)
                         ' Clearing the reference stops a later iteration from releasing the same
                         ' COM object again when FeatureByName throws.
                         swFeat = Nothing
@@ -240,7 +240,7 @@ Public Class ProgressForm_Feat
                         localErrorStrList.Add("フィーチャー" & _featName & "が取得できません。" + vbCrLf + ex.Message)
                     Finally
                         If swFeat IsNot Nothing Then
-                            System.Runtime.InteropServices.Marshal.ReleaseComObject(swFeat)
+                            If System.Runtime.InteropServices.Marshal.IsComObject(swFeat) Then System.Runtime.InteropServices.Marshal.ReleaseComObject(swFeat)
                             swFeat = Nothing
                         End If
                     End Try
@@ -263,7 +263,7 @@ Public Class ProgressForm_Feat
             ' swPart is the same COM object as swModel, so only swModel is released.
             swPart = Nothing
             If swModel IsNot Nothing Then
-                System.Runtime.InteropServices.Marshal.ReleaseComObject(swModel)
+                If System.Runtime.InteropServices.Marshal.IsComObject(swModel) Then System.Runtime.InteropServices.Marshal.ReleaseComObject(swModel)
                 swModel = Nothing
             End If
             ' Set in Finally so that RunWorkerCompleted always receives a result tuple, even after

@@ -153,7 +153,7 @@ Public Class RenameFeatureDimensionForm
                 ' The next feature is fetched before the current one is released, because the call
                 ' needs the live COM object.
                 nextFeat = TryCast(targetFeat.GetNextFeature(), Feature)
-                Marshal.ReleaseComObject(targetFeat)
+                If Marshal.IsComObject(targetFeat) Then Marshal.ReleaseComObject(targetFeat)
                 targetFeat = nextFeat
 
             Loop
@@ -164,11 +164,11 @@ Public Class RenameFeatureDimensionForm
             Exit Sub
         Finally
             If targetFeat IsNot Nothing Then
-                Marshal.ReleaseComObject(targetFeat)
+                If Marshal.IsComObject(targetFeat) Then Marshal.ReleaseComObject(targetFeat)
                 targetFeat = Nothing
             End If
             If swModel IsNot Nothing Then
-                Marshal.ReleaseComObject(swModel)
+                If Marshal.IsComObject(swModel) Then Marshal.ReleaseComObject(swModel)
                 swModel = Nothing
             End If
         End Try
@@ -283,7 +283,7 @@ Public Class RenameFeatureDimensionForm
             Finally
                 '次のサブフィーチャーを取得して、現在のサブフィーチャーのCOMオブジェクトを解放
                 nextSubFeat = TryCast(swSubFeat.GetNextSubFeature, Feature)
-                Marshal.ReleaseComObject(swSubFeat)
+                If Marshal.IsComObject(swSubFeat) Then Marshal.ReleaseComObject(swSubFeat)
                 swSubFeat = nextSubFeat
             End Try
         Loop
@@ -341,12 +341,12 @@ Public Class RenameFeatureDimensionForm
             Finally
 
                 '寸法オブジェクトのCOMオブジェクトを解放
-                Marshal.ReleaseComObject(swDim)
+                If Marshal.IsComObject(swDim) Then Marshal.ReleaseComObject(swDim)
                 swDim = Nothing
 
                 '次の表示寸法を取得して、現在処理している表示寸法を解放
                 Dim nextDispDim As DisplayDimension = TryCast(swFeat.GetNextDisplayDimension(swDispDim), DisplayDimension)
-                Marshal.ReleaseComObject(swDispDim)
+                If Marshal.IsComObject(swDispDim) Then Marshal.ReleaseComObject(swDispDim)
                 swDispDim = nextDispDim
 
             End Try

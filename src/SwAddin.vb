@@ -226,7 +226,7 @@ Public Class SwAddin
     Public Function DisconnectFromSW() As Boolean
         ' Only the rename item is removed, and the shared licence items stay.
         iSwApp.RemoveMenu(1, "フィーチャー名寸法名一括変更ツール@コレクションキットR", "")
-        System.Runtime.InteropServices.Marshal.ReleaseComObject(iSwApp)
+        If System.Runtime.InteropServices.Marshal.IsComObject(iSwApp) Then System.Runtime.InteropServices.Marshal.ReleaseComObject(iSwApp)
         iSwApp = Nothing
         ' The second collect-and-wait pass reclaims objects freed by finalizers that ran in
         ' the first, which drops the remaining COM references before unload.
@@ -291,7 +291,7 @@ Public Class SwAddin
             ' The document reference is released here, on every Return above as well, so the
             ' form receives only the application object.
             If swModel IsNot Nothing Then
-                System.Runtime.InteropServices.Marshal.ReleaseComObject(swModel)
+                If System.Runtime.InteropServices.Marshal.IsComObject(swModel) Then System.Runtime.InteropServices.Marshal.ReleaseComObject(swModel)
                 swModel = Nothing
             End If
 

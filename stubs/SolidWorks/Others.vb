@@ -1,0 +1,23 @@
+' Stand-ins for the SolidWorks constants, the add-in base type and SolidWorksTools' attribute:
+' only what the add-in names.
+Namespace SolidWorks.Interop.swconst
+    Public Enum swDocumentTypes_e
+        swDocNONE = 0
+    End Enum
+End Namespace
+
+Namespace SolidWorks.Interop.swpublished
+    ' The add-in class inherits this; SolidWorks calls ConnectToSW and DisconnectFromSW on it.
+    Public Class SwAddin
+    End Class
+End Namespace
+
+Namespace SolidWorksTools
+    <AttributeUsage(AttributeTargets.Class)>
+    Public Class SwAddinAttribute
+        Inherits Attribute
+        Public Property Description As String
+        Public Property Title As String
+        Public Property LoadAtStartup As Boolean
+    End Class
+End Namespace

@@ -4,7 +4,7 @@ Public Class AddinTests
     Private Const SubMenu As String = "コレクションキットR"
     Private Shared ReadOnly Guid As String = "{" & GetType(PriviMex.SwAddin).GUID.ToString() & "}"
 
-    ' Loads a new add-in into a new SolidWorks of that revision while the steps answer its windows.
+    ' Loads a new add-in into app while the steps answer its windows; the load is always refused.
     Private Shared Function Connect(app As SldWorks, ui As Ui, ParamArray steps() As Func(Of Boolean)) As PriviMex.SwAddin
         Dim addin As New PriviMex.SwAddin()
         Dim loaded = True

@@ -53,8 +53,8 @@ Friend Class Ui
         Assert.Empty(Me.Steps)
     End Sub
 
+    ' Types each new name into column 2 of the row shown with the name before it (indent trimmed).
     Public Function Enter(form As Form, grid As String, ParamArray pairs() As String) As Func(Of Boolean)
-        ' Types each new name into column 2 of the row shown with the name before it (indent trimmed).
         Return Act(Sub()
                        For i = 0 To pairs.Length - 1 Step 2
                            Dim shown = pairs(i)

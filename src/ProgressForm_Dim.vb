@@ -412,6 +412,7 @@ Public Class ProgressForm_Dim
         _ErrorStrList = argv.Item4
         ' The result properties are set before Close, so they can be read once the form has
         ' closed.
+        Me.DialogResult = Windows.Forms.DialogResult.OK
         Me.Close()
     End Sub
 End Class

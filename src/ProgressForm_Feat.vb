@@ -300,6 +300,7 @@ Public Class ProgressForm_Feat
         _ResultMessage = resultTupple.Item2
         _ErrorDic = resultTupple.Item3
         _ErrorStrList = resultTupple.Item4
+        Me.DialogResult = Windows.Forms.DialogResult.OK
         Me.Close()
     End Sub
 

@@ -75,9 +75,11 @@ Friend Class Ui
                End Function
     End Function
 
-    ' Clicks a button of the form once the current event has returned.
+    ' Clicks a button of the form once the current event has returned, after giving the form the
+    ' X input focus as a window manager does when the user clicks into it (Handle is its X window).
     Public Function Press(form As Form, button As String) As Func(Of Boolean)
         Return Function()
+                   Process.Start("xdotool", "windowfocus --sync " & form.Handle.ToString()).WaitForExit()
                    Dim b = DirectCast(form.Controls.Find(button, True)(0), Button)
                    form.BeginInvoke(New MethodInvoker(AddressOf b.PerformClick))
                    Return True

@@ -21,7 +21,8 @@ Module Program
 
         Dim revision = If(args.Length > 0, args(0), "32.0.0")
         Dim app As New SldWorks(revision)
-        Dim addin As New SwAddin()
+        ' Through the add-in interface, as SolidWorks calls an add-in.
+        Dim addin As SolidWorks.Interop.swpublished.SwAddin = New SwAddin()
         If Not addin.ConnectToSW(app, 1) Then
             Console.WriteLine("PriviMex did not load into SolidWorks " & revision & ".")
             Return 1

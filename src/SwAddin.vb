@@ -20,7 +20,7 @@ Imports SolidWorksTools.File
      LoadAtStartup:=True
      )>
 Public Class SwAddin
-    Inherits SolidWorks.Interop.swpublished.SwAddin
+    Implements SolidWorks.Interop.swpublished.SwAddin
 
     Private Const DLLNAME As String = "PriviMex.dll"
     Private Const REGNUM As String = "R07"
@@ -66,12 +66,14 @@ Public Class SwAddin
             addinkey.SetValue(Nothing, 0)
             addinkey.SetValue("Description", SWattr.Description)
             addinkey.SetValue("Title", SWattr.Title)
+            addinkey.Close()
 
             ' Add Registry Entries to HKEY_CURRENT_USER to specify Load at Startup
             keyname = "Software\SolidWorks\AddInsStartup\{" & guid & "}"
             Dim addinStartupkey As RegistryKey = MachineRegkey.CreateSubKey(keyname)
             ' LoadAtStartup True is stored as DWORD 1.
             addinStartupkey.SetValue(Nothing, SWattr.LoadAtStartup, RegistryValueKind.DWord)
+            addinStartupkey.Close()
         Catch nll As NullReferenceException
             System.Console.WriteLine("There was a problem registering this dll: SWattr is null.\n " & nll.Message)
             MessageBox.Show("There was a problem registering this dll: SWattr is null.\n" & nll.Message)
@@ -121,7 +123,7 @@ Public Class SwAddin
     ''' Returns False to refuse loading when the major revision is outside 31 to 33 or the
     ''' licence check fails. Menus are added only after both checks pass.
     ''' </summary>
-    Public Function ConnectToSW(ThisSW As Object, Cookie As Integer) As Boolean
+    Public Function ConnectToSW(ThisSW As Object, Cookie As Integer) As Boolean Implements SolidWorks.Interop.swpublished.SwAddin.ConnectToSW
 
         Dim SW_Ver As Double
         Dim SW_Ser As String
@@ -153,6 +155,7 @@ Public Class SwAddin
                 ' A refusal within 0.5 to 30 seconds of the previous one exits without a
                 ' message. For example, a stamp 10 s old returns False silently.
                 If ClkDateD.TotalSeconds >= 0.5 And ClkDateD.TotalSeconds <= 30 Then
+                    key.Close()
                     ConnectToSW = False
                     Exit Function
                 End If
@@ -171,10 +174,12 @@ Public Class SwAddin
             ' counts from when the user dismissed it.
             If key IsNot Nothing Then
                 key.SetValue("99", Format(My.Computer.Clock.LocalTime, "yyyy'/'MM'/'dd HH':'mm':'ss"))
+                key.Close()
             Else
                 Dim _key As Microsoft.Win32.RegistryKey
                 _key = Registry.CurrentUser.CreateSubKey("Software\CKIT\BTKIT0010100SWCK2010")
                 _key.SetValue("99", Format(My.Computer.Clock.LocalTime, "yyyy'/'MM'/'dd HH':'mm':'ss"))
+                _key.Close()
 
             End If
             ConnectToSW = False
@@ -223,7 +228,7 @@ Public Class SwAddin
 
     End Function
 
-    Public Function DisconnectFromSW() As Boolean
+    Public Function DisconnectFromSW() As Boolean Implements SolidWorks.Interop.swpublished.SwAddin.DisconnectFromSW
         ' Only the rename item is removed, and the shared licence items stay.
         iSwApp.RemoveMenu(1, "フィーチャー名寸法名一括変更ツール@コレクションキットR", "")
         If System.Runtime.InteropServices.Marshal.IsComObject(iSwApp) Then System.Runtime.InteropServices.Marshal.ReleaseComObject(iSwApp)

@@ -4,11 +4,12 @@ Public Class AddinTests
     Private Const SubMenu As String = "コレクションキットR"
     Private Shared ReadOnly Guid As String = "{" & GetType(PriviMex.SwAddin).GUID.ToString() & "}"
 
-    ' Loads a new add-in into app while the steps answer its windows; the load is always refused.
+    ' Loads a new add-in into app through the add-in interface, as SolidWorks does, while the
+    ' steps answer its windows; the load is always refused.
     Private Shared Function Connect(app As SldWorks, ui As Ui, ParamArray steps() As Func(Of Boolean)) As PriviMex.SwAddin
         Dim addin As New PriviMex.SwAddin()
         Dim loaded = True
-        ui.Run(Sub() loaded = addin.ConnectToSW(app, 7), steps)
+        ui.Run(Sub() loaded = DirectCast(addin, SolidWorks.Interop.swpublished.SwAddin).ConnectToSW(app, 7), steps)
         Assert.False(loaded)
         Return addin
     End Function
@@ -82,7 +83,7 @@ Public Class AddinTests
         ' The item a licensed load adds.
         app.AddMenuItem4(1, 7, "フィーチャー名寸法名一括変更ツール@" & SubMenu, 0, "SWFtDmRename", "", PriviMex.SwAddin.TOOLNAME, "")
 
-        Assert.True(addin.DisconnectFromSW())
+        Assert.True(DirectCast(addin, SolidWorks.Interop.swpublished.SwAddin).DisconnectFromSW())
         Assert.Equal(0, app.Frame().GetSubMenuCount(1, SubMenu))
         Assert.Null(addin.SwApp)
     End Sub

@@ -1,4 +1,4 @@
-' Stand-ins for the SolidWorks constants, the add-in base type and SolidWorksTools' attribute:
+' Stand-ins for the SolidWorks constants, the add-in interface and SolidWorksTools' attribute:
 ' only what the add-in names.
 Namespace SolidWorks.Interop.swconst
     Public Enum swDocumentTypes_e
@@ -7,9 +7,11 @@ Namespace SolidWorks.Interop.swconst
 End Namespace
 
 Namespace SolidWorks.Interop.swpublished
-    ' The add-in class inherits this; SolidWorks calls ConnectToSW and DisconnectFromSW on it.
-    Public Class SwAddin
-    End Class
+    ' The add-in class implements this; SolidWorks calls ConnectToSW and DisconnectFromSW on it.
+    Public Interface SwAddin
+        Function ConnectToSW(ThisSW As Object, Cookie As Integer) As Boolean
+        Function DisconnectFromSW() As Boolean
+    End Interface
 End Namespace
 
 Namespace SolidWorksTools

@@ -204,9 +204,9 @@ Public Class ProgressForm_Dim
                                         ''寸法名の変更
                                         swDim.Name = DimRenameName
 
-                                        ' A direct rename skips the unchanged-name check below, so
-                                        ' it counts as done without reading the name back.
-                                        Continue For
+                                        ' A direct rename that took skips the unchanged-name check
+                                        ' below; a refused one is logged there.
+                                        If swDim.Name <> RawDimName Then Continue For
                                     Else
                                         Dim suffixCount As Integer = 1
                                         Do
@@ -305,11 +305,17 @@ Public Class ProgressForm_Dim
                                         If swDim.Name = RawDimName Then
                                             ' If the final name did not take, the dimension still
                                             ' has its temporary name, so it is put back to its
-                                            ' original read name.
+                                            ' original read name and logged as not renamed.
                                             If Not swDim.Name = FeatDimPair.Value.Key Then
                                                 '一時名状態若しくは変更失敗時
                                                 swDim.Name = FeatDimPair.Value.Key
                                             End If
+                                            If Not ErrorDic.TryGetValue(Feat, ErrorFeatDimDic) Then
+                                                ErrorFeatDimDic = New Dictionary(Of String, String)(StringComparer.OrdinalIgnoreCase)
+                                                ErrorDic.Add(Feat, ErrorFeatDimDic)
+                                            End If
+                                            ErrorFeatDimDic.Add(FeatDimPair.Value.Key, DimRenameName)
+                                            _ErrorStrList.Add("フィーチャー" & Feat & "の寸法" & FeatDimPair.Value.Key & "の名前が変更できません。")
                                         End If
 
                                     Catch ex As Exception

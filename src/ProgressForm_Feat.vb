@@ -222,11 +222,14 @@ Public Class ProgressForm_Feat
                             swFeat.Name = _newFeatName
 
                             ' If the final name is still refused, the feature goes back to its
-                            ' original name so that no temporary name is left in the part.
+                            ' original name so that no temporary name is left in the part, and
+                            ' the pair is logged as not renamed.
                             If swFeat.Name = _oldFeatName Then
                                 If swFeat.Name <> targetObj.Value.Key Then
                                     swFeat.Name = targetObj.Value.Key
                                 End If
+                                localErrorDic.Add(targetObj.Value.Key, targetObj.Value.Value)
+                                localErrorStrList.Add("フィーチャー" & targetObj.Value.Key & "の名前が変更できません。")
                             End If
                         Catch ex As Exception
                             ' Errors are keyed by the caller's original name, not the temporary

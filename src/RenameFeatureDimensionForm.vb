@@ -775,11 +775,11 @@ Public Class RenameFeatureDimensionForm
 
                 If Not AfterFeatName.Contains(FORBIDDEN_CHAR_FEAT) Then
                     '禁則文字を含まない場合、変更前/後Dictionaryに追加
-                    BeforeAfterFeatNameDic.Add(BeforeFeatName, AfterFeatName)
-                    BeforeFeatRowIndexDic.Add(BeforeFeatName, RowIndex)
+                    BeforeAfterFeatNameDic(BeforeFeatName) = AfterFeatName
+                    BeforeFeatRowIndexDic(BeforeFeatName) = RowIndex
                 Else
                     '禁則文字を含む場合、エラーDictionaryに追加
-                    ErrorFeatNameDic.Add(BeforeFeatName, AfterFeatName)
+                    ErrorFeatNameDic(BeforeFeatName) = AfterFeatName
                 End If
             End If
 

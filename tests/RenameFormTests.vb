@@ -64,18 +64,41 @@ Public Class RenameFormTests
                       "Boss-Extrude1", "D1@Boss-Extrude1@Part1"}, Model(app))
     End Sub
 
+    ' Front Plane's new name is held by Sketch1<2>, which is not listed, so the part refuses it
+    ' in both passes.
     <Fact>
-    Public Sub FeatureRenameReportsAFeatureThePartNoLongerHolds()
+    Public Sub FeatureRenameReportsAMissingFeatureAndARefusedName()
         Dim ui As New Ui, app = Ui.SampleApp()
         Using form As New PriviMex.RenameFeatureDimensionForm(app)
             ui.Run(Sub() form.ShowDialog(),
                    ui.Act(Sub() DirectCast(DirectCast(app.ActiveDoc, PartDoc).FeatureByName("Cut-Extrude1"), Feature).Name = "Cut-Moved"),
-                   ui.Enter(form, "DataGridView1", "Cut-Extrude1", "Hole", "Boss-Extrude1", "Boss"),
+                   ui.Enter(form, "DataGridView1", "Cut-Extrude1", "Hole", "Boss-Extrude1", "Boss", "Front Plane", "Sketch1<2>"),
                    ui.Press(form, "Button3"), ui.Answer(), ui.Act(AddressOf form.Close))
             Assert.Equal({"フィーチャー名の変更処理が終了しました。" & ControlChars.NewLine & "名前を変更できなかったフィーチャーがあります。"}, ui.Messages)
             Assert.Equal({"Front Plane", "Top Plane", "Right Plane", "Boss", "  Sketch1", "Cut-Extrude1", "  Sketch2"}, Ui.Names(form, "DataGridView1"))
         End Using
         Assert.Contains("Cut-Moved", Model(app))
+        Assert.Contains("Front Plane", Model(app))
+    End Sub
+
+    ' A sketch shared by two features is listed under both; with a new name in both rows the
+    ' later row's name is taken.
+    <Fact>
+    Public Sub FeatureRenameTakesTheLaterNameOfAFeatureListedTwice()
+        Dim ui As New Ui, app = Ui.SampleApp()
+        Dim part = DirectCast(app.ActiveDoc, PartDoc)
+        DirectCast(part.FeatureByName("Cut-Extrude1"), Feature).AddSubFeature(DirectCast(part.FeatureByName("Sketch1"), Feature))
+        Using form As New PriviMex.RenameFeatureDimensionForm(app)
+            ui.Run(Sub() form.ShowDialog(),
+                   ui.Act(Sub()
+                              Dim rows = Ui.Grid(form, "DataGridView1").Rows.Cast(Of DataGridViewRow)().Where(Function(r) CStr(r.Cells(0).Value) = "  Sketch1").ToArray()
+                              rows(0).Cells(1).Value = "Profile"
+                              rows(1).Cells(1).Value = "Outline"
+                          End Sub),
+                   ui.Press(form, "Button3"), ui.Answer(), ui.Act(AddressOf form.Close))
+        End Using
+        Assert.Equal({"フィーチャー名の変更処理が終了しました。"}, ui.Messages)
+        Assert.NotNull(part.FeatureByName("Outline"))
     End Sub
 
     <Fact>
@@ -123,6 +146,22 @@ Public Class RenameFormTests
             Assert.Equal({"D1@Sketch1", "Height@Sketch1"}, Ui.Names(form, "DataGridView2").Take(2))
         End Using
         Assert.Contains("Moved@Sketch1@Part1", Model(app))
+    End Sub
+
+    ' Sketch1 gets a Width after the listing, so the part refuses D2's new name, and D1, parked
+    ' for D2, cannot take its final name either.
+    <Fact>
+    Public Sub DimensionRenameReportsNamesThePartRefuses()
+        Dim ui As New Ui, app = Ui.SampleApp()
+        Using form As New PriviMex.RenameFeatureDimensionForm(app)
+            ui.Run(Sub() form.ShowDialog(), ui.Tab(form, 1),
+                   ui.Act(Sub() DirectCast(DirectCast(app.ActiveDoc, PartDoc).FeatureByName("Sketch1"), Feature).AddDimension("Width")),
+                   ui.Enter(form, "DataGridView2", "D1@Sketch1", "D2", "D2@Sketch1", "Width"),
+                   ui.Press(form, "Button3"), ui.Answer(), ui.Act(AddressOf form.Close))
+            Assert.Equal({"寸法名の変更が終了しました。" & ControlChars.NewLine & "名前を変更できなかった寸法があります。"}, ui.Messages)
+            Assert.Equal({"D1@Sketch1", "D2@Sketch1"}, Ui.Names(form, "DataGridView2").Take(2))
+        End Using
+        Assert.Equal({"D1@Sketch1@Part1", "D2@Sketch1@Part1", "Width@Sketch1@Part1"}, Model(app).Skip(6).Take(3))
     End Sub
 
     <Fact>

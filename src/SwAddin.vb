@@ -57,7 +57,7 @@ Public Class SwAddin
 
             ' The startup flag goes under the current user, while the add-in entry goes under
             ' the local machine.
-            Dim MachineRegkey = Registry.CurrentUser
+            Dim UserRegkey = Registry.CurrentUser
 
             Dim guid As String = t.GUID.ToString()
             Dim keyname As String = "SOFTWARE\SolidWorks\Addins\{" & guid & "}"
@@ -70,7 +70,7 @@ Public Class SwAddin
 
             ' Add Registry Entries to HKEY_CURRENT_USER to specify Load at Startup
             keyname = "Software\SolidWorks\AddInsStartup\{" & guid & "}"
-            Dim addinStartupkey As RegistryKey = MachineRegkey.CreateSubKey(keyname)
+            Dim addinStartupkey As RegistryKey = UserRegkey.CreateSubKey(keyname)
             ' LoadAtStartup True is stored as DWORD 1.
             addinStartupkey.SetValue(Nothing, SWattr.LoadAtStartup, RegistryValueKind.DWord)
             addinStartupkey.Close()
@@ -94,7 +94,7 @@ Public Class SwAddin
         Try
             Dim regKey As RegistryKey = Registry.LocalMachine
 
-            Dim MachineRegkey = Registry.CurrentUser
+            Dim UserRegkey = Registry.CurrentUser
 
             Dim guid As String = t.GUID.ToString()
             Dim keyname As String = "SOFTWARE\SolidWorks\Addins\{" & guid & "}"
@@ -102,7 +102,7 @@ Public Class SwAddin
 
             ' Remove Registry Entries to HKEY_CURRENT_USER to specify Load at Startup
             keyname = "Software\SolidWorks\AddInsStartup\{" & guid & "}"
-            MachineRegkey.DeleteSubKey(keyname)
+            UserRegkey.DeleteSubKey(keyname)
 
 
         Catch nll As NullReferenceException
@@ -196,7 +196,7 @@ Public Class SwAddin
         Dim MenuCnt As Integer
 
         '専用メニューを作る
-        iSwApp.AddMenuItem4(1, addinID, "フィーチャー名寸法名一括変更ツール@コレクションキットR", 0, "SWFtDmRename", "", TOOLNAME, "")
+        iSwApp.AddMenuItem4(swDocumentTypes_e.swDocPART, addinID, "フィーチャー名寸法名一括変更ツール@コレクションキットR", 0, "SWFtDmRename", "", TOOLNAME, "")
         ' 1 means the shared licence menu items still need adding.
         Ckit.g_AddinMenuSW = 1
 
@@ -218,9 +218,9 @@ Public Class SwAddin
         If Ckit.g_AddinMenuSW = 1 Then
             ' This call has an empty callback and creates the submenu itself, before its two
             ' items are added.
-            iSwApp.AddMenuItem3(CType(swDocumentTypes_e.swDocNONE, Integer), addinID, "@コレクションキットR", -1, "", "", "コレクションキットR", "")
-            iSwApp.AddMenuItem3(CType(swDocumentTypes_e.swDocNONE, Integer), addinID, "ライセンス返却@コレクションキットR", -1, "PririmexLHenkyaku", "", "コレクションキットR", "")
-            iSwApp.AddMenuItem3(CType(swDocumentTypes_e.swDocNONE, Integer), addinID, "残期間表示@コレクションキットR", -1, "PririmexLkcheck", "", "コレクションキットR", "")
+            iSwApp.AddMenuItem3(swDocumentTypes_e.swDocNONE, addinID, "@コレクションキットR", -1, "", "", "コレクションキットR", "")
+            iSwApp.AddMenuItem3(swDocumentTypes_e.swDocNONE, addinID, "ライセンス返却@コレクションキットR", -1, "PririmexLHenkyaku", "", "コレクションキットR", "")
+            iSwApp.AddMenuItem3(swDocumentTypes_e.swDocNONE, addinID, "残期間表示@コレクションキットR", -1, "PririmexLkcheck", "", "コレクションキットR", "")
         End If
 
 
@@ -230,7 +230,7 @@ Public Class SwAddin
 
     Public Function DisconnectFromSW() As Boolean Implements SolidWorks.Interop.swpublished.SwAddin.DisconnectFromSW
         ' Only the rename item is removed, and the shared licence items stay.
-        iSwApp.RemoveMenu(1, "フィーチャー名寸法名一括変更ツール@コレクションキットR", "")
+        iSwApp.RemoveMenu(swDocumentTypes_e.swDocPART, "フィーチャー名寸法名一括変更ツール@コレクションキットR", "")
         If System.Runtime.InteropServices.Marshal.IsComObject(iSwApp) Then System.Runtime.InteropServices.Marshal.ReleaseComObject(iSwApp)
         iSwApp = Nothing
         ' The second collect-and-wait pass reclaims objects freed by finalizers that ran in

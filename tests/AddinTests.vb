@@ -63,8 +63,8 @@ Public Class AddinTests
         Dim ui As New Ui, app As New SldWorks("32.0.0")
         Connect(app, ui)
         Assert.Empty(ui.Messages)
-        Assert.Equal(0, app.Frame().GetSubMenuCount(1, SubMenu))
-        Assert.Equal(0, app.Frame().GetSubMenuCount(0, SubMenu))
+        Assert.Equal(0, app.Frame().GetSubMenuCount(swDocumentTypes_e.swDocPART, SubMenu))
+        Assert.Equal(0, app.Frame().GetSubMenuCount(swDocumentTypes_e.swDocNONE, SubMenu))
     End Sub
 
     <Fact>
@@ -81,10 +81,10 @@ Public Class AddinTests
         Dim ui As New Ui, app As New SldWorks("32.0.0")
         Dim addin = Connect(app, ui)
         ' The item a licensed load adds.
-        app.AddMenuItem4(1, 7, "フィーチャー名寸法名一括変更ツール@" & SubMenu, 0, "SWFtDmRename", "", PriviMex.SwAddin.TOOLNAME, "")
+        app.AddMenuItem4(swDocumentTypes_e.swDocPART, 7, "フィーチャー名寸法名一括変更ツール@" & SubMenu, 0, "SWFtDmRename", "", PriviMex.SwAddin.TOOLNAME, "")
 
         Assert.True(DirectCast(addin, SolidWorks.Interop.swpublished.SwAddin).DisconnectFromSW())
-        Assert.Equal(0, app.Frame().GetSubMenuCount(1, SubMenu))
+        Assert.Equal(0, app.Frame().GetSubMenuCount(swDocumentTypes_e.swDocPART, SubMenu))
         Assert.Null(addin.SwApp)
     End Sub
 End Class

@@ -3,6 +3,7 @@
 Namespace SolidWorks.Interop.swconst
     Public Enum swDocumentTypes_e
         swDocNONE = 0
+        swDocPART = 1
     End Enum
 End Namespace
 

@@ -121,18 +121,17 @@ Public Class ProgressForm_Dim
 
         '戻り値
         '処理終了結果
-        Dim _Result As Boolean = False
+        Dim localResult As Boolean = False
         '処理終了結果メッセージ
-        Dim _ResultMessage As String = ""
+        Dim localResultMessage As String = ""
 
-        Dim FeatDimList As Dictionary(Of String, String) = Nothing
+        Dim DimRenameDic As Dictionary(Of String, String) = Nothing
 
         ' Feature and dimension names in the error result are matched without regard to case.
         Dim ErrorDic As New Dictionary(Of String, Dictionary(Of String, String))(StringComparer.OrdinalIgnoreCase)
         Dim ErrorFeatDimDic As Dictionary(Of String, String) = Nothing
-        ' This and the locals above shadow the form fields. The fields are filled only in
-        ' RunWorkerCompleted.
-        Dim _ErrorStrList As New List(Of String)
+        ' The form fields are filled from these locals only in RunWorkerCompleted.
+        Dim localErrorStrList As New List(Of String)
 
         'SolidWorks オブジェクト
         Dim swModel As ModelDoc2 = Nothing
@@ -149,7 +148,7 @@ Public Class ProgressForm_Dim
         Dim SuffixDateTime As String = Now.ToString("yyyyMMddHHmmss") '重複回避用　日時付与のための文字列
 
         'フィーチャーの寸法名と寸法名の既存辞書
-        Dim XFeatDimDic As New Dictionary(Of String, KeyValuePair(Of String, String))(StringComparer.OrdinalIgnoreCase)
+        Dim TempRenameDimDic As New Dictionary(Of String, KeyValuePair(Of String, String))(StringComparer.OrdinalIgnoreCase)
         Dim forCount As Integer = -1
         Dim sw = Stopwatch.StartNew()
 
@@ -159,7 +158,7 @@ Public Class ProgressForm_Dim
             swPartDoc = swModel
             For Each Pair As KeyValuePair(Of String, Dictionary(Of String, String)) In TargetFeatRenameDic
                 Feat = Pair.Key
-                FeatDimList = Pair.Value
+                DimRenameDic = Pair.Value
                 ' A feature missing from FeatDimNameDic throws outside the per-feature Try and
                 ' ends the whole run with Result False.
                 HashAllDimName = FeatDimNameDic(Feat)
@@ -168,7 +167,7 @@ Public Class ProgressForm_Dim
                     swFeat = TryCast(swPartDoc.FeatureByName(Feat), Feature)
 
                     'フィーチャー配下の寸法を処理する
-                    For Each FeatDimPair As KeyValuePair(Of String, String) In FeatDimList
+                    For Each FeatDimPair As KeyValuePair(Of String, String) In DimRenameDic
                         forCount += 1
                         ' Progress is reported at most once per second, so a short run may never
                         ' move the label off 0.
@@ -177,7 +176,7 @@ Public Class ProgressForm_Dim
                             ' at -1 and is raised before each dimension is worked on, and
                             ' dimensions still under a temporary name are left out until the
                             ' second pass renames them.
-                            bw.ReportProgress(forCount - XFeatDimDic.Count)
+                            bw.ReportProgress(forCount - TempRenameDimDic.Count)
                             sw.Restart()
                         End If
                         ''１秒単位で進捗表示をする　少し重いがユーザビリティとかは…
@@ -223,7 +222,7 @@ Public Class ProgressForm_Dim
                                                 ' The key is the temporary name, used to find the
                                                 ' dimension again. The value keeps the original read
                                                 ' name and the wanted name.
-                                                XFeatDimDic.Add(NewDimName, FeatDimPair)
+                                                TempRenameDimDic.Add(NewDimName, FeatDimPair)
                                                 Exit Do
                                             Else
                                                 suffixCount += 1
@@ -239,7 +238,7 @@ Public Class ProgressForm_Dim
                                             ErrorDic.Add(Feat, ErrorFeatDimDic)
                                         End If
                                         ErrorFeatDimDic.Add(DimReadName, DimRenameName)
-                                        _ErrorStrList.Add("フィーチャー" & Feat & "の寸法" & DimReadName & "の名前が変更できません。")
+                                        localErrorStrList.Add("フィーチャー" & Feat & "の寸法" & DimReadName & "の名前が変更できません。")
                                     End If
 
                                 Catch ex As Exception
@@ -249,7 +248,7 @@ Public Class ProgressForm_Dim
                                         ErrorDic.Add(Feat, ErrorFeatDimDic)
                                     End If
                                     ErrorFeatDimDic.Add(DimReadName, DimRenameName)
-                                    _ErrorStrList.Add("フィーチャー" & Feat & "の寸法" & DimReadName & "の名前が変更できません。" & vbCrLf & ex.Message)
+                                    localErrorStrList.Add("フィーチャー" & Feat & "の寸法" & DimReadName & "の名前が変更できません。" & vbCrLf & ex.Message)
                                 End Try
 
                             Catch ex As Exception
@@ -259,7 +258,7 @@ Public Class ProgressForm_Dim
                                     ErrorDic.Add(Feat, ErrorFeatDimDic)
                                 End If
                                 ErrorFeatDimDic.Add(DimReadName, DimRenameName)
-                                _ErrorStrList.Add("フィーチャー" & Feat & "の寸法" & DimReadName & "が取得できません。" & vbCrLf & ex.Message)
+                                localErrorStrList.Add("フィーチャー" & Feat & "の寸法" & DimReadName & "が取得できません。" & vbCrLf & ex.Message)
                             End Try
                         Finally
                             If Not swDim Is Nothing Then
@@ -274,13 +273,13 @@ Public Class ProgressForm_Dim
                     ' This runs once per feature, after all its direct renames, when target names
                     ' that were taken may have been freed. Each parked dimension is then given its
                     ' final name.
-                    If XFeatDimDic.Count > 0 Then
+                    If TempRenameDimDic.Count > 0 Then
                         ' Parked dimensions were already counted in the first pass. Subtracting
                         ' them here and counting them again below leaves forCount where the first
                         ' pass ended. Example: with five dimensions and two parked, forCount ends
                         ' at 4, drops to 2, then returns to 4.
-                        forCount -= XFeatDimDic.Count '全行程から一時行程を引き、前処理行程へ日時名変更行程のカウント数を戻す
-                        For Each FeatDimPair As KeyValuePair(Of String, KeyValuePair(Of String, String)) In XFeatDimDic
+                        forCount -= TempRenameDimDic.Count '全行程から一時行程を引き、前処理行程へ日時名変更行程のカウント数を戻す
+                        For Each FeatDimPair As KeyValuePair(Of String, KeyValuePair(Of String, String)) In TempRenameDimDic
                             forCount += 1
                             If sw.ElapsedMilliseconds >= 1000 Then
                                 bw.ReportProgress(forCount)
@@ -315,7 +314,7 @@ Public Class ProgressForm_Dim
                                                 ErrorDic.Add(Feat, ErrorFeatDimDic)
                                             End If
                                             ErrorFeatDimDic.Add(FeatDimPair.Value.Key, DimRenameName)
-                                            _ErrorStrList.Add("フィーチャー" & Feat & "の寸法" & FeatDimPair.Value.Key & "の名前が変更できません。")
+                                            localErrorStrList.Add("フィーチャー" & Feat & "の寸法" & FeatDimPair.Value.Key & "の名前が変更できません。")
                                         End If
 
                                     Catch ex As Exception
@@ -327,7 +326,7 @@ Public Class ProgressForm_Dim
                                         ' Errors are keyed by the original read name, not the
                                         ' temporary one, so callers see the name they asked for.
                                         ErrorFeatDimDic.Add(FeatDimPair.Value.Key, DimRenameName)
-                                        _ErrorStrList.Add("フィーチャー" & Feat & "の寸法" & DimReadName & "の名前が変更できません。" & vbCrLf & ex.Message)
+                                        localErrorStrList.Add("フィーチャー" & Feat & "の寸法" & DimReadName & "の名前が変更できません。" & vbCrLf & ex.Message)
                                     End Try
 
                                 Catch ex As Exception
@@ -345,7 +344,7 @@ Public Class ProgressForm_Dim
                                 End If
                             End Try
                         Next
-                        XFeatDimDic.Clear()
+                        TempRenameDimDic.Clear()
                     End If
 
                 Catch ex As Exception
@@ -355,7 +354,7 @@ Public Class ProgressForm_Dim
                         ' Nothing entries.
                         ErrorDic.Add(Feat, Nothing)
                     End If
-                    _ErrorStrList.Add("フィーチャー" & Feat & "が取得できません。" & vbCrLf & ex.Message)
+                    localErrorStrList.Add("フィーチャー" & Feat & "が取得できません。" & vbCrLf & ex.Message)
                 Finally
                     If Not swFeat Is Nothing Then
                         If Marshal.IsComObject(swFeat) Then Marshal.ReleaseComObject(swFeat)
@@ -365,12 +364,12 @@ Public Class ProgressForm_Dim
                     End If
                 End Try
             Next
-            _Result = True
-            _ResultMessage = "寸法名の変更が終了しました。"
+            localResult = True
+            localResultMessage = "寸法名の変更が終了しました。"
         Catch ex As Exception
-            _ErrorStrList.Add("寸法名の変更処理中に例外発生" & vbCrLf & ex.Message & vbCrLf)
-            _Result = False
-            _ResultMessage = "寸法名の変更処理中に例外発生" & vbCrLf & ex.Message
+            localErrorStrList.Add("寸法名の変更処理中に例外発生" & vbCrLf & ex.Message & vbCrLf)
+            localResult = False
+            localResultMessage = "寸法名の変更処理中に例外発生" & vbCrLf & ex.Message
         Finally
             ' swPartDoc was assigned from swModel and refers to the same object, so only swModel
             ' is released.
@@ -381,7 +380,7 @@ Public Class ProgressForm_Dim
             End If
             ' This is set in Finally so RunWorkerCompleted always gets a tuple. Exceptions are
             ' caught above, so the completed handler reads e.Result, not e.Error.
-            e.Result = Tuple.Create(_Result, _ResultMessage, ErrorDic, _ErrorStrList)
+            e.Result = Tuple.Create(localResult, localResultMessage, ErrorDic, localErrorStrList)
         End Try
     End Sub
 

@@ -99,9 +99,8 @@ Public Class RenameFeatureDimensionForm
 
         '処理前にリストを初期化
         Dim FirstLvFeatDataList As New List(Of FeatureDataClass)     'フィーチャー情報のリスト
-        ' A list in model order, not a dictionary, so the same feature name may appear more than
-        ' once.
-        Dim FeatDimDic As New List(Of KeyValuePair(Of String, List(Of String)))()    'フィーチャー名と寸法名リストのペア
+        ' In model order, so the same feature name may appear more than once.
+        Dim FeatDimPairList As New List(Of KeyValuePair(Of String, List(Of String)))()    'フィーチャー名と寸法名リストのペア
 
         '最初に実行時のモデルの情報を取得する
 
@@ -145,7 +144,7 @@ Public Class RenameFeatureDimensionForm
                     '指定されたフィーチャーに対応する寸法名のリストを取得
                     DispDimList = Me.GetDimensionData(targetFeat)
                     If DispDimList IsNot Nothing AndAlso DispDimList.Count > 0 Then
-                        FeatDimDic.Add(New KeyValuePair(Of String, List(Of String))(FeatName, DispDimList))
+                        FeatDimPairList.Add(New KeyValuePair(Of String, List(Of String))(FeatName, DispDimList))
                     End If
 
                 End If
@@ -182,7 +181,7 @@ Public Class RenameFeatureDimensionForm
         '表示する寸法情報を取得
         Dim DispDimSet As HashSet(Of String)
 
-        For Each FeatDims As KeyValuePair(Of String, List(Of String)) In FeatDimDic
+        For Each FeatDims As KeyValuePair(Of String, List(Of String)) In FeatDimPairList
 
             FeatName = FeatDims.Key
             ' Only the first occurrence of a feature name is listed; the comparison is
@@ -213,19 +212,19 @@ Public Class RenameFeatureDimensionForm
 
         'フィーチャー情報クラスの作成
         Dim FeatName As String = swFeat.Name
-        Dim swFeatData As New FeatureDataClass(FeatName)
+        Dim FeatData As New FeatureDataClass(FeatName)
 
         'フィーチャーセットにフィーチャー名を追加
-        Dim FeatNameSet As HashSet(Of String) = Nothing
+        Dim LevelFeatNameSet As HashSet(Of String) = Nothing
         ' Recursion goes one level deeper at a time, so when a set is missing, Count equals Level
         ' - 1. The new set therefore lands at index Level - 1.
         If Me.FeatNameSetList.Count >= Level Then
-            FeatNameSet = Me.FeatNameSetList.Item(Level - 1)
+            LevelFeatNameSet = Me.FeatNameSetList.Item(Level - 1)
         Else
-            FeatNameSet = New HashSet(Of String)(StringComparer.OrdinalIgnoreCase)
-            Me.FeatNameSetList.Add(FeatNameSet)
+            LevelFeatNameSet = New HashSet(Of String)(StringComparer.OrdinalIgnoreCase)
+            Me.FeatNameSetList.Add(LevelFeatNameSet)
         End If
-        FeatNameSet.Add(FeatName)
+        LevelFeatNameSet.Add(FeatName)
 
         'サブフィーチャーを再帰的に取得
         Dim swSubFeat As Feature = Nothing              '現在処理中のサブフィーチャー
@@ -279,7 +278,7 @@ Public Class RenameFeatureDimensionForm
 
                 'フィーチャーデータクラスを生成して、処理中のフィーチャーのデータクラスに追加
                 subFeatData = GetFeatureData(swSubFeat, Level + 1)
-                swFeatData.AddSubFeat(subFeatData)
+                FeatData.AddSubFeat(subFeatData)
             Finally
                 '次のサブフィーチャーを取得して、現在のサブフィーチャーのCOMオブジェクトを解放
                 nextSubFeat = TryCast(swSubFeat.GetNextSubFeature, Feature)
@@ -288,7 +287,7 @@ Public Class RenameFeatureDimensionForm
             End Try
         Loop
 
-        Return swFeatData
+        Return FeatData
 
     End Function
 
@@ -365,13 +364,13 @@ Public Class RenameFeatureDimensionForm
         ' its children, when its name also occurs at any deeper level. For example, Sketch1 at top
         ' level and also under Boss-Extrude1 is shown only under Boss-Extrude1, with indent 1.
         ' Only the first indent recorded for a name is kept.
-        Dim swFeat As FeatureDataClass
+        Dim FeatData As FeatureDataClass
         Dim FeatName As String
         Dim isOtherFeat As Boolean
-        For Each swFeat In FeatLevelArr
+        For Each FeatData In FeatLevelArr
 
             'フィーチャー名を取得
-            FeatName = swFeat.FeatName       'フィーチャー名
+            FeatName = FeatData.FeatName       'フィーチャー名
 
             'フラグを初期化
             isOtherFeat = False
@@ -393,8 +392,8 @@ Public Class RenameFeatureDimensionForm
                     LocalShowFeatIndentDic.Add(FeatName, Level - 1)
                 End If
 
-                If swFeat.SubFeatureCount > 0 Then
-                    Me.CreateShowFeatList(swFeat.SubFeatureArr, Level + 1, LocalShowFeatList, LocalShowFeatIndentDic)
+                If FeatData.SubFeatureCount > 0 Then
+                    Me.CreateShowFeatList(FeatData.SubFeatureArr, Level + 1, LocalShowFeatList, LocalShowFeatIndentDic)
                 End If
 
             End If
@@ -984,7 +983,7 @@ Public Class RenameFeatureDimensionForm
         Dim RowIndexDic As Dictionary(Of String, Integer) = Nothing
 
         Dim ErrorNameDic As New Dictionary(Of String, Dictionary(Of String, String))(StringComparer.OrdinalIgnoreCase)
-        Dim BeforeFeatureNameDic As Dictionary(Of String, String) = Nothing
+        Dim ErrorDimNameDic As Dictionary(Of String, String) = Nothing
 
         Dim ErrorStrList As New List(Of String)             'エラー文字列リスト
 
@@ -1030,13 +1029,13 @@ Public Class RenameFeatureDimensionForm
                 Else
                     '変更後寸法名に禁則文字を含む場合
 
-                    If Not ErrorNameDic.TryGetValue(BeforeFeatName, BeforeFeatureNameDic) Then
-                        BeforeFeatureNameDic = New Dictionary(Of String, String)(StringComparer.OrdinalIgnoreCase)
-                        ErrorNameDic.Add(BeforeFeatName, BeforeFeatureNameDic)
+                    If Not ErrorNameDic.TryGetValue(BeforeFeatName, ErrorDimNameDic) Then
+                        ErrorDimNameDic = New Dictionary(Of String, String)(StringComparer.OrdinalIgnoreCase)
+                        ErrorNameDic.Add(BeforeFeatName, ErrorDimNameDic)
                     End If
 
                     '変更前/後設定Dictionaryに追加
-                    BeforeFeatureNameDic.Add(BeforeDimName, AfterDimName)
+                    ErrorDimNameDic.Add(BeforeDimName, AfterDimName)
 
                 End If
 
@@ -1078,11 +1077,11 @@ Public Class RenameFeatureDimensionForm
                         'tempHashにすでに入っている場合（重複）
 
                         'エラー処理
-                        If Not ErrorNameDic.TryGetValue(FeatName, BeforeFeatureNameDic) Then
-                            BeforeFeatureNameDic = New Dictionary(Of String, String)(StringComparer.OrdinalIgnoreCase)
-                            ErrorNameDic.Add(FeatName, BeforeFeatureNameDic)
+                        If Not ErrorNameDic.TryGetValue(FeatName, ErrorDimNameDic) Then
+                            ErrorDimNameDic = New Dictionary(Of String, String)(StringComparer.OrdinalIgnoreCase)
+                            ErrorNameDic.Add(FeatName, ErrorDimNameDic)
                         End If
-                        BeforeFeatureNameDic.Add(BADimSet.Key, BADimSet.Value)
+                        ErrorDimNameDic.Add(BADimSet.Key, BADimSet.Value)
                     End If
                 Next
 
@@ -1129,23 +1128,23 @@ Public Class RenameFeatureDimensionForm
 
                         'キーとなるフィーチャー名を取得
                         BeforeFeatName = KvpObject.Key
-                        BeforeFeatureNameDic = KvpObject.Value
+                        ErrorDimNameDic = KvpObject.Value
 
                         ' After a successful run, failed pairs are removed. A feature left with no
                         ' pairs, or whose error entry is Nothing, is dropped entirely.
                         If BeforeAfterTrgFeatNameDic.TryGetValue(BeforeFeatName, BeforeDimNameDic) Then
 
-                            If BeforeFeatureNameDic IsNot Nothing Then
+                            If ErrorDimNameDic IsNot Nothing Then
                                 '該当フィーチャーの寸法名が残っている場合
 
                                 'BeforeAfterDictionaryから処理すべきフィーチャーのキーがすべて削除できているか
-                                Dim BeforeFeatureName As String
+                                Dim ErrorDimName As String
 
-                                For Each BAKvp As KeyValuePair(Of String, String) In BeforeFeatureNameDic
-                                    BeforeFeatureName = BAKvp.Key
+                                For Each BAKvp As KeyValuePair(Of String, String) In ErrorDimNameDic
+                                    ErrorDimName = BAKvp.Key
 
-                                    If BeforeDimNameDic.ContainsKey(BeforeFeatureName) Then
-                                        BeforeDimNameDic.Remove(BeforeFeatureName)
+                                    If BeforeDimNameDic.ContainsKey(ErrorDimName) Then
+                                        BeforeDimNameDic.Remove(ErrorDimName)
                                     End If
                                 Next
 

@@ -409,12 +409,12 @@ Public Class ProgressForm_Dim
     ''' ここでは、return してきた値を見て、何かしたいことがある場合に使う
     ''' </remarks>
     Private Sub bwRenameDim_RunWorkerCompleted(sender As Object, e As System.ComponentModel.RunWorkerCompletedEventArgs) Handles bwRenameDim.RunWorkerCompleted
-        Dim argv As Tuple(Of Boolean, String, Dictionary(Of String, Dictionary(Of String, String)), List(Of String))
-        argv = TryCast(e.Result, Tuple(Of Boolean, String, Dictionary(Of String, Dictionary(Of String, String)), List(Of String)))
-        _Result = argv.Item1
-        _ResultMessage = argv.Item2
-        _ErrorFeatDic = argv.Item3
-        _ErrorStrList = argv.Item4
+        Dim resultTuple As Tuple(Of Boolean, String, Dictionary(Of String, Dictionary(Of String, String)), List(Of String))
+        resultTuple = TryCast(e.Result, Tuple(Of Boolean, String, Dictionary(Of String, Dictionary(Of String, String)), List(Of String)))
+        _Result = resultTuple.Item1
+        _ResultMessage = resultTuple.Item2
+        _ErrorFeatDic = resultTuple.Item3
+        _ErrorStrList = resultTuple.Item4
         ' The result properties are set before Close, so they can be read once the form has
         ' closed.
         Me.DialogResult = Windows.Forms.DialogResult.OK

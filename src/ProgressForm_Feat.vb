@@ -293,16 +293,16 @@ Public Class ProgressForm_Feat
     ''' </summary>
     Private Sub bwRenameFeat_RunWorkerCompleted(ByVal sender As Object, _
     ByVal e As System.ComponentModel.RunWorkerCompletedEventArgs) Handles bwRenameFeat.RunWorkerCompleted
-        Dim resultTupple As Tuple(Of Boolean, String, _
+        Dim resultTuple As Tuple(Of Boolean, String, _
                                  Dictionary(Of String, String), List(Of String)) = _
             TryCast(e.Result, Tuple(Of Boolean, String, _
                                     Dictionary(Of String, String), List(Of String)))
         ' These properties are filled only here, just before the form closes, so they are Nothing
         ' until the work has completed.
-        _Result = resultTupple.Item1
-        _ResultMessage = resultTupple.Item2
-        _ErrorDic = resultTupple.Item3
-        _ErrorStrList = resultTupple.Item4
+        _Result = resultTuple.Item1
+        _ResultMessage = resultTuple.Item2
+        _ErrorDic = resultTuple.Item3
+        _ErrorStrList = resultTuple.Item4
         Me.DialogResult = Windows.Forms.DialogResult.OK
         Me.Close()
     End Sub
